@@ -40,11 +40,29 @@ Public Class EvalTRTests
         Return BeforeUpdateEval(RS, "T01", trTypeCode, WShift, False, 0, FollowupSQL, totals, totals, Nothing, creditarea, TrDate)
     End Function
 
+    'line 1 of element 1001 on the form, for a new transaction
+    Private Function WaterLine(ByVal form As String, ByVal trTypeCode As String, ByVal ET As Integer, Optional ByVal waterID As String = "") As String
+        PostedForm.Post("elmCode1=1001&" & form, "1")
+        Return WaterEval(RS, -1, 1, "T01", trTypeCode, "1001", "A92", ET, waterID, False, 1, TrDate, "", "", 1, 1)
+    End Function
+
     <Fact>
     Public Sub WaterEvalChecksSalePriceAgainstTPrice()
         Insert("TPRICE", "I,i7,i8,i9", 7, 10000, 9500, 12000)
-        PostedForm.Post("elmCode1=1001&i1001_8__1=7&i1001_7__1=9%2C000", "1")
-        Assert.Equal("SALE_PRICE_MIN^at line number: 1. 9000<9,500.00);", WaterEval(RS, 0, 1, "T01", "401", "1001", "A92", 1, "", False, 1, TrDate, "", "", 1, 1))
+        Assert.Equal("SALE_PRICE_MIN^at line number: 1. 9000<9,500.00);", WaterLine("i1001_8__1=7&i1001_7__1=9%2C000", "401", 1))
+    End Sub
+
+    <Fact>
+    Public Sub WaterEvalLineRules()
+        Assert.Equal("INV_NOT_NUMBER^Số hóa đơn không hợp lệ;", WaterLine("i1001_11__1=aa&i1001_12__1=12a", "WS3", 3))
+        Insert("T01", "I,B,ET,i11,i12", 1, 40, 3, "AA", "123")
+        Assert.Equal("INV_OCCUPIED^;", WaterLine("i1001_11__1=aa&i1001_12__1=123", "WS3", 3))
+        Assert.Equal("603^A92 (line number: 1, Qty parent=1,200.00);", WaterLine("i1001_6__1=1%2C250&i1001_9__1=1%2C200", "IV1", 1))
+        Insert("TPRICE", "I,i7,i8,i9", 7, 10000, 9500, 12000)
+        Assert.Equal("SALE_PRICE_MAX^at line number: 1. 12500>12,000.00);", WaterLine("i1001_8__1=7&i1001_7__1=12%2C500", "401", 1))
+        Assert.Equal("SALE_PRICE_NA^at line number: 1.;", WaterLine("i1001_8__1=8&i1001_7__1=12%2C500", "401", 1))
+        Insert("T01", "I,B,T,WaterID,DstID,i5,i2,i3", 2, 41, "SE1", 7, 1, 1, 100, 200)
+        Assert.Equal("INV_I_R^A92 (line number: 1. Range=100-200);", WaterLine("i1001_2__1=150&i1001_3__1=250&i1001_5__1=1", "SE1", 1, "7"))
     End Sub
 
     <Fact>
@@ -83,11 +101,40 @@ Public Class EvalTRTests
     End Sub
 
     <Fact>
+    Public Sub BeforeUpdateEvalDateRules()
+        Insert("WShift", "I,WDate,WStatus", 9, 1797325200L, 0)
+        PostedForm.Post("", "1")
+        Assert.Equal("@;Ngày chứng từ không được nhỏ hơn ngày mở ca (15/12/2026 09:00)", BeforeUpdate("401", "9"))
+        'grace of 5 days from 15/12: a sale due 10/12 is not yet overdue, one due 09/12 is
+        Insert("v_Customer", "I,C", 5, "KH01")
+        Insert("Cust2POS", "Cust,POS,Role,DateFrom,DateTo,CPeriodGrace,Stopper", 5, 1, 3, 1796083200L, 1797292800L, 5, 2)
+        Insert("T01", "I,N,T,InvLevel,DstID,SrcID,SrcClass,D,i9,i10,DispAmt", 1, "HD01", "401", 3, 1, 5, 131, 1796083200L, 3, 1796860800L, 100)
+        PostedForm.Post("elmCode1=1001&src1001=KH01&SrcClass1001=131&TrDate=15%2F12%2F2026+08%3A30", "1")
+        Assert.Equal("", BeforeUpdate("401", "", "3"))
+        Insert("T01", "I,N,T,InvLevel,DstID,SrcID,SrcClass,D,i9,i10,DispAmt", 2, "HD02", "401", 3, 1, 5, 131, 1796169600L, 3, 1796774400L, 100)
+        Assert.Equal("@;Khách vượt số ngày nợ (due-date + grace) tại cửa hàng (chứng từ vượt hạn mức ngày 02/12/2026 00:00, số HD02)", BeforeUpdate("401", "", "3"))
+    End Sub
+
+    <Fact>
     Public Sub DeleteEvalRefusesBatchWithChildren()
         Insert("T01", "I,B,T,E,ET,WaterID", 1, 50, "401", 1001, 1, 7)
         Insert("T01", "I,B,T,RefI", 2, 51, "CM1", 1)
         PostedForm.Post("", "1")
         Assert.StartsWith("605^401 ", DeleteEval(RS, "T01", "401", "", "50", FollowupSQL))
         Assert.Equal("490^52;", DeleteEval(RS, "T01", "401", "", "52", FollowupSQL))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteEvalRules()
+        Insert("T01", "I,B,T,E,ET", 1, 60, "491", 491, 1)
+        PostedForm.Post("", "1")
+        Assert.Equal("", DeleteEval(RS, "T01", "491", "9", "60", FollowupSQL))
+        Assert.Equal("Update WShift Set CloseDate=NULL,WStatus=0 Where I='9'Œ¿", FollowupSQL)
+        'a WS1 line with no source (-1) is deleted only by a user with role 101
+        Insert("T01", "I,B,T,E,ET,WaterID", 2, 61, "WS1", 10031, 1, 8)
+        PostedForm.Post("src10031=-1", "1", "100")
+        Assert.Equal("101^WS1;", DeleteEval(RS, "T01", "WS1", "9", "61", FollowupSQL))
+        PostedForm.Post("src10031=-1", "1", "100,101")
+        Assert.Equal("", DeleteEval(RS, "T01", "WS1", "9", "61", FollowupSQL))
     End Sub
 End Class

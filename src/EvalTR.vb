@@ -342,7 +342,7 @@ Public Module EvalTR
                 RS.Close()
             End If
         End If
-        If SetORIndex(UCase(trTypeCode), "V422", "412") > 0 Then
+        If SetORIndex(UCase(trTypeCode), "V422", "412") >= 0 Then
             If IsEdit Then
                 'add warning: water is typed but not picked from the combo
                 RS.Open("Select T2.WaterID, T2.I6 As Qty From " & trtab & " T1 Inner Join " & _

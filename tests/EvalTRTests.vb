@@ -72,9 +72,15 @@ Public Class EvalTRTests
     End Sub
 
     <Fact>
-    Public Sub BeforeUpdateEvalRefusesOverlappingRanges()
+    Public Sub BeforeUpdateEvalRefusesOverlappingRangesAndChangedItems()
         PostedForm.Post("elmCode1=1002&waterMaxLines1002=2&i1002_0__1=SE01&i1002_2__1=100&i1002_3__1=200&i1002_0__2=SE01&i1002_2__2=150&i1002_3__2=250", "1")
         Assert.Equal("@;Không cho phép nhập dãy số trùng nhau (dòng 1 và 2);", BeforeUpdate("SE1", ""))
+        'editing batch 80 of V422, whose line has a child transaction on item 7
+        Insert("T01", "I,B,WaterID", 1, 80, 7)
+        Insert("T01", "I,B,RefI,WaterID,i6", 2, 81, 1, 7, 5)
+        PostedForm.Post("elmCode1=1001&waterMaxLines1001=1", "1")
+        Assert.Equal("@;Không được đổi mặt hàng khi đã phát sinh chứng từ phụ thuộc (child trans)", BeforeUpdateEval(RS, "T01", "V422", "", True, 80, FollowupSQL, Nothing, Nothing, {"", "8"}, "", TrDate))
+        Assert.Equal("", BeforeUpdateEval(RS, "T01", "V422", "", True, 80, FollowupSQL, Nothing, Nothing, {"", "7"}, "", TrDate))
     End Sub
 
     <Fact>

@@ -276,7 +276,7 @@ Public Module EvalTR
             Case "412C"
                 ReDim rangeFound(100), rangeAmt(100)
                 frmCode = frmitem("elmCode1")
-                For i = 1 To frmitem("waterMaxLines" & frmCode) - 1
+                For i = 1 To frmitem("waterMaxLines" & frmCode)
                     If frmcell(frmCode, 0, i) <> "" Then
                         tmpFound = ExtractCodePart(frmcell(frmCode, 0, i))
                         WasFound = False

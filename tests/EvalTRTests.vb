@@ -14,7 +14,7 @@ Public Class EvalTRTests
         Db.Open(Environment.GetEnvironmentVariable("SAVETR_DB"))
         RS.ActiveConnection = Db
         Sql.Open()
-        Exec("Truncate T01, GL01, TPRICE, WShift, v_Customer, Cust2POS")
+        Exec("Truncate T01, GL01, TPRICE, WShift, v_Customer, Cust2POS, v_Pa, BOS.TT")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -104,6 +104,13 @@ Public Class EvalTRTests
             Exec(statement)
         Next
         Assert.Equal(TrDate, Exec("Select CloseDate From WShift Where WStatus=1 And I=@p0", 9))
+        '412C of one line matching temporary closing CT01 of shift 9 moves the batch into that shift
+        Insert("v_Pa", "I,C", 7, "A92")
+        Insert("BOS.TT", "I,C", 412, "412")
+        Insert("T01", "I,N,WaterID,WShift,i6", 3, "CT01", 7, 9, 1000)
+        PostedForm.Post("elmCode1=1001&waterMaxLines1001=1&src1001=CT01&i1001_0__1=A92+-+X%C4%83ng&i1001_6__1=1%2C000", "1")
+        Assert.Equal("", BeforeUpdate("412C", ""))
+        Assert.StartsWith("Update T01 Set B=-I,SrcID=i8,src=i8,T='412',TT=412,E=412,Wshift=9 Where B=[=BATCH]Œ¿", FollowupSQL)
     End Sub
 
     <Fact>

@@ -23,7 +23,7 @@ Public Module EvalTR
     Public Function WaterEval(ByRef RS As ADODB.Recordset, ByVal elmsrc As Long, ByVal dstID As Long, ByVal trtab As String, ByVal trTypeCode As String, ByVal elm As String, _
          ByVal elmName As String, ByVal ET As Integer, ByVal waterID As String, ByRef InventoryCheck As Boolean, ByRef TrDir As Integer, ByRef TrDate As Long, ByVal WShift As String, ByVal batch As String, _
          ByVal lineNumber As Integer, ByVal CalledBy As Int16) As String
-        Dim tmpStr As String, UpperTrTypeCode As String, sqlWHERE As String, sqlWHEREEnd As String
+        Dim tmpStr As String, sqlWHERE As String, sqlWHEREEnd As String
         Dim HasSignStart As Boolean, HasSignEnd As Boolean
         Dim RangeStart As Long, RangeEnd As Long
         Dim salePrice As Double
@@ -133,7 +133,6 @@ Public Module EvalTR
             Case "WS5" 'getnoted: 1004(2): LW1 >= FW5 - WS2.UW1, 1004(3): UW5 <= WS2.UW1
                 If CalledBy = 1 Then
                     If elm = "1004" Then
-                        UpperTrTypeCode = "1004"
                         RangeStart = CLng(frmcellNum(elm, 2, lineNumber))
                         RangeEnd = CLng(frmcellNum(elm, 3, lineNumber))
                         RS.Open("Select i2, i3 From " & trtab & " Inner Join POS On DstID=POS.I Where (T='WS1' And E=10031) And WaterID=" & waterID & " And Wshift=" & WShift & " And i2<=" & RangeStart & " And i3>=" & RangeEnd)
@@ -200,7 +199,6 @@ Public Module EvalTR
         End If
     End Function
     Function ElmAmtEval(ByVal trTypeCode As String, ByRef elmTotalsAmt() As Double, ByRef elmTotalsDisp() As Double, ByVal elmCnt As Int16) As String
-        Dim accountGL As Double = 0
         ElmAmtEval = ""
         Select Case UCase(trTypeCode)
             Case "CM1"
@@ -412,7 +410,7 @@ Public Module EvalTR
     End Function
     Public Function DeleteEval(ByRef RS As ADODB.Recordset, ByVal trtab As String, ByVal trTypeCode As String, _
         ByVal WShift As String, ByVal batch As String, ByRef followupSQL As String) As String
-        Dim i As Integer, trRows(,) As Object, ret As Boolean
+        Dim i As Integer, trRows(,) As Object
         
         DeleteEval = ""
         Select Case UCase(trTypeCode)
@@ -421,9 +419,7 @@ Public Module EvalTR
             Case "8111", "8118" '8111 was for deleting lines in new cash register
                 followupSQL = "Update AssetParams Set FAStatus=SavedStatus Where A=(Select I From v_Assets Where C='" & SqlText(ExtractCodePart(frmitem("src8111"))) & "')"
         End Select
-        Erase trRows
-        ret = ADOGetRows(RS, "Select E, T, ET, Coalesce(WaterID, -1) From " & trtab & " Where B=" & batch, trRows)
-        If ret Then
+        If ADOGetRows(RS, "Select E, T, ET, Coalesce(WaterID, -1) From " & trtab & " Where B=" & batch, trRows) Then
             For i = 0 To UBound(trRows, 2)
                 DeleteEval = WaterEval(RS, -1, -1, trtab, trTypeCode, trRows(0, i), trRows(1, i), trRows(2, i), trRows(3, i), False, -1, -1, WShift, batch, i, 2)
                 If DeleteEval <> "" Then

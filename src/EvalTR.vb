@@ -212,14 +212,14 @@ Public Module EvalTR
         ByRef elmTotalsAmt() As Double, ByRef elmTotalsDisp() As Double, _
         ByRef mainwaters() As String, ByRef creditarea As String, ByRef TrDate As Long) As String
         Dim i As Integer, j As Integer, tmpStr As String
-        Dim rs_RangeStart As Long, rs_RangeEnd As Long, i_RangeStart As Long, i_RangeEnd As Long
+        Dim i_RangeStart As Long, i_RangeEnd As Long, j_RangeStart As Long, j_RangeEnd As Long
         Dim rangeFound() As String, rangeAmt() As Double, tmpFound As String, WasFound As Boolean
-        Dim CashClass As String, CusCode, frmCode As String
+        Dim CusCode As String, POSID, frmCode As String
         Dim tmpCnt As Integer, WShiftID As Double
         Dim CLimit As Double, CreditLimit As Double, CPeriodGrace As Double, CreditStopper As String
         
-        CashClass = ""
         CusCode = ""
+        POSID = ""
         BeforeUpdateEval = ""
         WShiftID = 0
         If WShift <> "" AndAlso UCase(trTypeCode) <> "WS5" Then
@@ -255,14 +255,14 @@ Public Module EvalTR
                 End If
                 For i = 1 To frmitem("waterMaxLines" & frmCode) - 1
                     If frmcell(frmCode, 0, i) <> "" Then
-                        rs_RangeStart = CLng(frmcellNum(frmCode, 2, i))
-                        rs_RangeEnd = CLng(frmcellNum(frmCode, 3, i))
+                        i_RangeStart = CLng(frmcellNum(frmCode, 2, i))
+                        i_RangeEnd = CLng(frmcellNum(frmCode, 3, i))
                         For j = i + 1 To frmitem("waterMaxLines" & frmCode)
                             If frmcell(frmCode, 0, j) = frmcell(frmCode, 0, i) Then
-                                i_RangeStart = CLng(frmcellNum(frmCode, 2, j))
-                                i_RangeEnd = CLng(frmcellNum(frmCode, 3, j))
-                                If i_RangeStart >= rs_RangeStart And i_RangeStart <= rs_RangeEnd Or i_RangeEnd >= rs_RangeStart And i_RangeEnd <= rs_RangeEnd Or _
-                                    (rs_RangeStart >= i_RangeStart And rs_RangeStart <= i_RangeEnd) Then
+                                j_RangeStart = CLng(frmcellNum(frmCode, 2, j))
+                                j_RangeEnd = CLng(frmcellNum(frmCode, 3, j))
+                                If j_RangeStart >= i_RangeStart And j_RangeStart <= i_RangeEnd Or j_RangeEnd >= i_RangeStart And j_RangeEnd <= i_RangeEnd Or _
+                                    (i_RangeStart >= j_RangeStart And i_RangeStart <= j_RangeEnd) Then
                                     BeforeUpdateEval = "@;Không cho phép nhập dãy số trùng nhau (dòng " & i & " và " & j & ");"
                                     Exit For
                                 End If
@@ -367,10 +367,10 @@ Public Module EvalTR
         End If
         ''=== Begin: CRED in LOS anl. ===
         If creditarea <> "" AndAlso UCase(trTypeCode) <> "412C" AndAlso UCase(trTypeCode) <> "Z002" Then
-            CusCode = HttpContext.Current.Session("U_POS")
+            POSID = HttpContext.Current.Session("U_POS")
             tmpStr = frmitem("src" & frmitem("elmCode1"))
-            CashClass = ExtractCodePart(tmpStr)
-            RS.Open("Select CLimit,CLimitGrace,CPeriodGrace,Stopper From Cust2POS Inner Join v_Customer On Cust2POS.Cust=v_Customer.I Where DateFrom<=" & TrDate & " And DateTo+86399>=" & TrDate & " And Cust2POS.Role=" & creditarea & " And Cust2POS.POS=" & CusCode & " And v_Customer.C='" & SqlText(CashClass) & "' ORDER BY RISKCATEGORY DESC")
+            CusCode = ExtractCodePart(tmpStr)
+            RS.Open("Select CLimit,CLimitGrace,CPeriodGrace,Stopper From Cust2POS Inner Join v_Customer On Cust2POS.Cust=v_Customer.I Where DateFrom<=" & TrDate & " And DateTo+86399>=" & TrDate & " And Cust2POS.Role=" & creditarea & " And Cust2POS.POS=" & POSID & " And v_Customer.C='" & SqlText(CusCode) & "' ORDER BY RISKCATEGORY DESC")
             If Not RS.EOF Then ' There's customer limit
                 CreditStopper = StrNull(RS.Fields("Stopper").Value)
                 CLimit = CDblNull(RS.Fields(1).Value)
@@ -384,7 +384,7 @@ Public Module EvalTR
                 
                 frmCode = frmitem("elmCode1")
                 If CreditStopper = "1" Or CreditStopper = "3" Then 'Case Amount
-                    Call RS.Open("Select Sum(CnoDr-CnoCr) From " & Replace(trtab, "T", "GL") & " GL Inner Join v_Customer Cust On Sub=Cust.I Where Acct=" & CLng(frmitem("SrcClass" & frmCode)) & " And Cust.C='" & SqlText(CashClass) & "' And DstID=" & CusCode & " And GL.D<=" & CStr(TrDate) & IIf(IsEdit, " And B<>" & CStr(Batch), ""))
+                    Call RS.Open("Select Sum(CnoDr-CnoCr) From " & Replace(trtab, "T", "GL") & " GL Inner Join v_Customer Cust On Sub=Cust.I Where Acct=" & CLng(frmitem("SrcClass" & frmCode)) & " And Cust.C='" & SqlText(CusCode) & "' And DstID=" & POSID & " And GL.D<=" & CStr(TrDate) & IIf(IsEdit, " And B<>" & CStr(Batch), ""))
                     If CreditLimit - elmTotalsDisp(1) - CDblNull(RS.Fields(0).Value) < 0 Then
                         BeforeUpdateEval = "@;Khách vượt hạn mức công nợ tại cửa hàng" & _
                             " (hạn mức check=" & FMN(CreditLimit, 0) & ", công nợ=" & FMNull(RS.Fields(0).Value, 0) & "/ giao dịch = " & FMN(elmTotalsDisp(1), 0) & ")"
@@ -394,7 +394,7 @@ Public Module EvalTR
                 If CreditStopper = "2" Or (CreditStopper = "3") And BeforeUpdateEval = "" Then        'Case Grace Period  And BeforeUpdateEval = "" (From CreditStopper = "3" will not implement until next re-implement)
                     RS.Open("Select TR.D, TR.N From " & trtab & " TR Inner Join v_Customer Cust On TR.srcID=Cust.I " & _
                             "Left Join (Select RefI, Sum(DispAmt) As DispamtChild From " & trtab & " Where T='CM1' And E=4 Group By RefI) ChildTR On TR.I=ChildTR.RefI " & _
-                            "Where (InvLevel In (3,5) Or T='Z002') And SysS Is Null And DstId=" & CusCode & " And Cust.C='" & SqlText(CashClass) & "' And SrcClass=" & CLng(frmitem("SrcClass" & frmCode)) & " And D<=" & CStr(TrDate) & " And i9=" & creditarea & " And i10<" & DateParse(AyDate(DateAdd("d", -CPeriodGrace, ConvDate(ExtractDatePart(frmitem("TrDate")))))) & " And DispAmt-Coalesce(DispamtChild, 0)>0")
+                            "Where (InvLevel In (3,5) Or T='Z002') And SysS Is Null And DstId=" & POSID & " And Cust.C='" & SqlText(CusCode) & "' And SrcClass=" & CLng(frmitem("SrcClass" & frmCode)) & " And D<=" & CStr(TrDate) & " And i9=" & creditarea & " And i10<" & DateParse(AyDate(DateAdd("d", -CPeriodGrace, ConvDate(ExtractDatePart(frmitem("TrDate")))))) & " And DispAmt-Coalesce(DispamtChild, 0)>0")
                     If Not RS.EOF Then
                         BeforeUpdateEval = "@;Khách vượt số ngày nợ (due-date + grace) tại cửa hàng" & _
                             " (chứng từ vượt hạn mức ngày " & DateTimeStrVN(RS.Fields("D").Value) & ", số " & RS.Fields("N").Value & ")"

@@ -145,10 +145,10 @@ Public Module EvalTR
             Case "401", "411", "412", "GA1", "GA2", "GAS1", "GAS2", "SR2"
                 If CalledBy = 1 Then
                     'check in TPRICE for sales
-                    Dim tmpStr3 As String
-                    tmpStr3 = frmitem("elmCode1")
-                    RS.Open("Select Coalesce(i8,i7),coalesce(i9,i7) From TPRICE Where I='" & CLng(frmcell(tmpStr3, 8, lineNumber)) & "'")
-                    salePrice = CDbl(frmcellNum(tmpStr3, 7, lineNumber))
+                    Dim frmCode As String
+                    frmCode = frmitem("elmCode1")
+                    RS.Open("Select Coalesce(i8,i7),coalesce(i9,i7) From TPRICE Where I='" & CLng(frmcell(frmCode, 8, lineNumber)) & "'")
+                    salePrice = CDbl(frmcellNum(frmCode, 7, lineNumber))
                     'Case of no amount defined for customer-fare scheme
                     If Not RS.EOF Then
                         'check in price scheme

@@ -11,7 +11,7 @@ Public Module EvalTR
     Private Function frmcell(ByRef elm As String, ByRef col As String, ByRef row As String) As String
         frmcell = HttpContext.Current.Request.Form("i" & elm & "_" & col & "__" & row)
     End Function
-    Private Function frmcellNum(ByRef elm As String, ByRef col As String, ByRef row As String) As String
+    Private Function frmcellNum(ByRef elm As String, ByRef col As String, ByRef row As String) As Double
         frmcellNum = CDbl(RemNumSepr(HttpContext.Current.Request.Form("i" & elm & "_" & col & "__" & row)))
     End Function
     Private Function SqlText(ByVal value As String) As String
@@ -102,7 +102,7 @@ Public Module EvalTR
         Select Case UCase(trTypeCode)
             Case "IV1", "IV2", "E421", "E422", "E423" 'always: inventory relation (parent child)
                 If ET = 1 AndAlso CalledBy = 1 Then
-                    If CDbl(frmcellNum(elm, 6, lineNumber)) - 0.001 > CDbl(frmcellNum(elm, 9, lineNumber)) Then
+                    If frmcellNum(elm, 6, lineNumber) - 0.001 > frmcellNum(elm, 9, lineNumber) Then
                         WaterEval = "603^" & elmName & " (line number: " & lineNumber & ", Qty parent=" & FMN(CDbl(frmcell(elm, 9, lineNumber)), 2) & ");"
                     End If
                     If elmsrc >= 0 Then
@@ -116,11 +116,11 @@ Public Module EvalTR
                 End If
             Case "CM1" 'always: inventory relation
                 If ET = 1 Then
-                    If CDbl(frmcellNum(elm, 6, lineNumber)) - 0.001 > CDbl(frmcellNum(elm, 9, lineNumber)) Then
+                    If frmcellNum(elm, 6, lineNumber) - 0.001 > frmcellNum(elm, 9, lineNumber) Then
                         WaterEval = "603^" & elmName & " (line number: " & lineNumber & ", Qty parent=" & FMN(CDbl(frmcell(elm, 9, lineNumber)), 2) & ");"
                     End If
                 ElseIf ET = 2 Then
-                    If CDbl(frmcellNum(elm, 16, lineNumber)) - 0.001 > CDbl(frmcellNum(elm, 9, lineNumber)) Then
+                    If frmcellNum(elm, 16, lineNumber) - 0.001 > frmcellNum(elm, 9, lineNumber) Then
                         WaterEval = "603.3^" & elmName & " (line number: " & lineNumber & ", Qty parent=" & FMN(CDbl(frmcell(elm, 9, lineNumber)), 2) & ");"
                     End If
                 End If
@@ -148,7 +148,7 @@ Public Module EvalTR
                     Dim frmCode As String
                     frmCode = frmitem("elmCode1")
                     RS.Open("Select Coalesce(i8,i7),coalesce(i9,i7) From TPRICE Where I='" & CLng(frmcell(frmCode, 8, lineNumber)) & "'")
-                    salePrice = CDbl(frmcellNum(frmCode, 7, lineNumber))
+                    salePrice = frmcellNum(frmCode, 7, lineNumber)
                     'Case of no amount defined for customer-fare scheme
                     If Not RS.EOF Then
                         'check in price scheme
@@ -282,7 +282,7 @@ Public Module EvalTR
                         For j = 1 To tmpCnt
                             If rangeFound(j) = tmpFound Then
                                 'just sum up the amount
-                                rangeAmt(j) = rangeAmt(j) + CDbl(frmcellNum(frmCode, 6, i))
+                                rangeAmt(j) = rangeAmt(j) + frmcellNum(frmCode, 6, i)
                                 WasFound = True
                                 Exit For
                             End If
@@ -291,7 +291,7 @@ Public Module EvalTR
                             tmpCnt = tmpCnt + 1
                             rangeFound(tmpCnt) = tmpFound
                             'just put the amount
-                            rangeAmt(tmpCnt) = CDbl(frmcellNum(frmCode, 6, i))
+                            rangeAmt(tmpCnt) = frmcellNum(frmCode, 6, i)
                         End If
                     End If
                 Next
